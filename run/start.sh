@@ -17,7 +17,7 @@ if [ ! -d "$run/pg" ]; then
   mkdir -p "$run/pg" && chown postgres "$run/pg"
   su postgres -c "$pgbin/initdb -D $run/pg -A trust -U postgres -E UTF8 --locale=C.UTF-8" > "$run/initdb.log"
 fi
-su postgres -c "$pgbin/pg_ctl -D $run/pg -o '-p $pg_port -k /tmp -c listen_addresses=127.0.0.1' -l $run/pg.log -w start" > /dev/null
+su postgres -c "$pgbin/pg_ctl -D $run/pg -o '-p $pg_port -k /tmp -c listen_addresses=127.0.0.1' -l $run/pg/server.log -w start" > /dev/null
 if ! psql -h 127.0.0.1 -p "$pg_port" -U postgres -tAc "select 1 from pg_database where datname='selteza'" | grep -q 1; then
   psql -h 127.0.0.1 -p "$pg_port" -U postgres -qc "create database selteza"
   for f in schema accounting files menus; do

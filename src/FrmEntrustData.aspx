@@ -12,6 +12,8 @@
 <asp:Label ID="Label1" runat="server" Text="動支編號" /> <asp:Label ID="LBAcmWordNum" runat="server" />
 <table id="TabRpt6" runat="server">
   <tr><td>年度/案號</td><td><asp:TextBox ID="TBPrjYear" runat="server" ReadOnly="true" /> <asp:TextBox ID="TBPrjCaseNo" runat="server" ReadOnly="true" /> 計畫 <asp:TextBox ID="TBAcvPlanCode" runat="server" ReadOnly="true" /></td></tr>
+</table>
+<table>
   <tr><td>廠商</td><td><asp:TextBox ID="TBPayName" runat="server" /> <asp:CheckBox ID="CBAccPass" runat="server" Text="通過檢核" /></td></tr>
   <tr><td>摘要</td><td><asp:TextBox ID="TBacmMemo" runat="server" TextMode="MultiLine" /></td></tr>
   <tr><td>相關備忘錄</td><td><input type="text" id="TBMemoKeys" runat="server" /> <input type="button" id="btnOpenMemo" runat="server" value="備忘錄" /></td></tr>

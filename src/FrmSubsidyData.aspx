@@ -14,6 +14,8 @@
 </table>
 <table id="TabRpt7" runat="server">
   <tr><td>年度/案號</td><td><asp:TextBox ID="TBPrjYear" runat="server" ReadOnly="true" /> <asp:TextBox ID="TBPrjCaseNo" runat="server" ReadOnly="true" /></td></tr>
+</table>
+<table>
   <tr><td>受補助單位</td><td><asp:TextBox ID="TBOulName" runat="server" /> <asp:CheckBox ID="CBAccPass" runat="server" Text="通過檢核" /></td></tr>
   <tr><td>計畫名稱</td><td><asp:TextBox ID="TBacmMemo" runat="server" TextMode="MultiLine" /></td></tr>
   <tr><td>相關備忘錄</td><td><input type="text" id="TBMemoKeys" runat="server" /> <input type="button" id="btnOpenMemo" runat="server" value="備忘錄" /></td></tr>
