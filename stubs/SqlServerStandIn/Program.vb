@@ -374,7 +374,7 @@ Public Class ClientSession
                 Case 5 ' begin
                     BeginTransaction(r.Byte1())
                 Case 7, 8 ' commit, rollback
-                    Dim name = r.BVarChar()
+                    Dim name = TxName(r)
                     Dim flags = If(r.AtEnd, 0, r.Byte1())
                     If request = 8 AndAlso name <> "" AndAlso _inTx Then
                         ExecPg("ROLLBACK TO SAVEPOINT " & QuoteIdent(name))
@@ -393,7 +393,7 @@ Public Class ClientSession
                         If (flags And 1) <> 0 Then BeginTransaction(If(r.AtEnd, 0, r.Byte1()))
                     End If
                 Case 9 ' save
-                    ExecPg("SAVEPOINT " & QuoteIdent(r.BVarChar()))
+                    ExecPg("SAVEPOINT " & QuoteIdent(TxName(r)))
                 Case Else
                     Throw New TSqlException($"The stand-in does not take transaction manager request {request}.", 50000)
             End Select
@@ -414,6 +414,11 @@ Public Class ClientSession
         _txBytes = BitConverter.GetBytes(Interlocked.Increment(_lastTx))
         _tds.EnvChangeBinary(8, _txBytes, {})
     End Sub
+
+    ''' <summary>Transaction or savepoint name: a length in bytes, then UCS-2.</summary>
+    Private Shared Function TxName(r As TdsReader) As String
+        Return r.Ucs2(r.Byte1() \ 2)
+    End Function
 
     Private Shared Function QuoteIdent(name As String) As String
         Return """" & name.Replace("""", """""") & """"

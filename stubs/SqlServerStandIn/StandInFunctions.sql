@@ -48,7 +48,8 @@ BEGIN
     -- LTRIM/RTRIM of a number give its digits.
     EXECUTE format('CREATE OR REPLACE FUNCTION __S__.ltrim(a %s) RETURNS text LANGUAGE sql IMMUTABLE AS $f$ SELECT a::text $f$', t);
     EXECUTE format('CREATE OR REPLACE FUNCTION __S__.rtrim(a %s) RETURNS text LANGUAGE sql IMMUTABLE AS $f$ SELECT a::text $f$', t);
-    -- LEFT/RIGHT of a number work on its digits.
+    -- LEN/LEFT/RIGHT of a number work on its digits.
+    EXECUTE format('CREATE OR REPLACE FUNCTION __S__.len(a %s) RETURNS integer LANGUAGE sql IMMUTABLE AS $f$ SELECT length(a::text) $f$', t);
     EXECUTE format('CREATE OR REPLACE FUNCTION __S__.left(a %s, n integer) RETURNS text LANGUAGE sql IMMUTABLE AS $f$ SELECT left(a::text, n) $f$', t);
     EXECUTE format('CREATE OR REPLACE FUNCTION __S__.right(a %s, n integer) RETURNS text LANGUAGE sql IMMUTABLE AS $f$ SELECT right(a::text, n) $f$', t);
   END LOOP;

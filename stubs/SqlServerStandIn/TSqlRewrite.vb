@@ -43,7 +43,7 @@ End Class
 Public Class PgStatement
     Public Sql As String
     ''' <summary>Identifier spellings of the batch (lower case to as written), for column names.</summary>
-    Public Names As New Dictionary(Of String, String)
+    Public Names As Dictionary(Of String, String)
     Public TempTables As New List(Of String)
     ''' <summary>SET NOCOUNT ON/OFF (not run).</summary>
     Public NoCount As Boolean?
@@ -82,8 +82,7 @@ Public Module TSql
         For Each t In tokens.Concat({New Tok(TokKind.Sym, ";")})
             If Not t.IsSym(";") Then current.Add(t) : Continue For
             Dim s = TranslateStatement(current, params)
-            If s IsNot Nothing Then s.Names = names
-            If s IsNot Nothing Then result.Add(s)
+            If s IsNot Nothing Then s.Names = names : result.Add(s)
             current = New List(Of Tok)
         Next
         Return result
@@ -94,8 +93,9 @@ Public Module TSql
         If first < 0 Then Return Nothing
         Dim st As New PgStatement()
         Dim lw = toks(first).Lower
-        If lw = "set" Then
-            Dim j = NextSig(toks, first)
+        Dim j0 = NextSig(toks, first)
+        If lw = "set" AndAlso j0 >= 0 AndAlso toks(j0).Kind <> TokKind.Param Then
+            Dim j = j0
             If j >= 0 AndAlso toks(j).IsWord("nocount") Then
                 Dim k = NextSig(toks, j)
                 st.NoCount = k >= 0 AndAlso toks(k).IsWord("on")
@@ -429,6 +429,12 @@ Public Module TSql
                         Else
                             o.Add(W("coalesce(")) : o.AddRange(Flat(a1)) : o.Add(W(",")) : o.AddRange(Flat(a2)) : o.Add(W(")"))
                         End If
+                        i = close + 1 : Continue While
+                    Case "count"
+                        ' COUNT is an int on SQL Server (bigint on PostgreSQL)
+                        Dim after = NextSig(t, close)
+                        If after >= 0 AndAlso t(after).IsWord("over") Then Exit Select
+                        o.Add(W("cast(count(")) : o.AddRange(Flat(Rewrite(t.GetRange(j + 1, close - j - 1), ctx))) : o.Add(W(") as integer)"))
                         i = close + 1 : Continue While
                     Case "getdate"
                         o.Add(W("localtimestamp")) : i = close + 1 : Continue While

@@ -54,7 +54,7 @@ Public Class TdsConnection
     End Function
 
     ' ---- writing: tokens go to a buffer that is sent in packets ----
-    Private Sub SendPackets(final As Boolean, Optional type As Byte = 4)
+    Private Sub SendPackets(final As Boolean)
         Dim max = PacketSize - 8
         Dim data = _out.ToArray()
         Dim pos = 0
@@ -62,7 +62,7 @@ Public Class TdsConnection
             Dim n = Math.Min(max, data.Length - pos)
             Dim last = final AndAlso pos + n = data.Length
             Dim pkt(n + 7) As Byte
-            pkt(0) = type : pkt(1) = CByte(If(last, 1, 0))
+            pkt(0) = 4 : pkt(1) = CByte(If(last, 1, 0))
             pkt(2) = CByte((n + 8) >> 8) : pkt(3) = CByte((n + 8) And &HFF)
             pkt(4) = 0 : pkt(5) = 51 : pkt(6) = _packetId : pkt(7) = 0
             _packetId = CByte((_packetId + 1) And &HFF)
@@ -76,8 +76,8 @@ Public Class TdsConnection
     End Sub
 
     ''' <summary>Sends what is buffered as the end of the answer.</summary>
-    Public Sub EndMessage(Optional type As Byte = 4)
-        SendPackets(True, type)
+    Public Sub EndMessage()
+        SendPackets(True)
         _stream.Flush()
     End Sub
 

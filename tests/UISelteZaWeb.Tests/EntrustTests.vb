@@ -90,4 +90,18 @@ Public Class EntrustTests
         Assert.Equal(1, Db.Rows("SELECT * FROM RelEntrustMemoFinal").Count)
         Assert.Equal(1, Db.Rows("SELECT * FROM fileDetail").Count)
     End Sub
+
+    <Fact>
+    Public Sub SaveRollsBackAndShowsTheErrorOfAFailingStatement()
+        Dim b = Setup(False, "3040100")
+        b.Get(Page)
+        Dim changes = Answers("115/03/15", "", "CBcheck_y")
+        changes("TBV2Money") = "99999999999999999999"
+        changes("TBMemoKeys") = "a"
+        b.Post("BtnSave", changes, fileField:="FileUploadManagerX1$File1", fileName:="visit.txt", fileText:="visited")
+        Assert.Contains("overflow", b.Alerts().Single())
+        Assert.Empty(Db.Rows("SELECT * FROM fileDetail"))
+        Assert.Empty(Db.Rows("SELECT * FROM RelEntrustMemoFinal"))
+        Assert.Equal(DBNull.Value, Db.Rows("SELECT gov_y FROM ficEntrustDataFinal")(0)(0))
+    End Sub
 End Class

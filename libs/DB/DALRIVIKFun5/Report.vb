@@ -60,22 +60,17 @@ Namespace DB.DALRIVIKFun5.DAT
             Return MsDbFun.GetDbTable("Select " & strField & " From " & parToTable & " Order By prjCaseNo", parSqlCn, Nothing, Nothing, parMaxRows)
         End Function
 
-        Public Shared Function GetMemoDT(ByVal parMemoTable As String, ByVal parYear As Integer) As DataTable
-            Dim sp As New DBBaseTool.ParameterCollection
-            sp.Add(DBSQLTool.GetSqlParameter("@parYear", parYear, SqlDbType.SmallInt))
-            Return MsDbFun.GetDbTable("Select * From " & parMemoTable & " Where memoYear=@parYear Order By memoNo", Nothing, Nothing, sp)
-        End Function
-
         ''' <summary>Replaces the year's notes of report parRptFlag in codReportMemo by the memo notes the year's working rows cite.</summary>
         Public Shared Sub UpdateReportMemo(ByVal parRptFlag As String, ByVal parMemoTable As String, ByVal parRelTable As String, ByVal parDataTable As String, ByVal parYear As Integer)
             Dim sb As New StringBuilder
             Dim sp As New DBBaseTool.ParameterCollection
-            sb.AppendLine(" Delete From codReportMemo Where rptYear=@parYear And rptFlag='" & parRptFlag & "';")
+            sb.AppendLine(" Delete From codReportMemo Where rptYear=@parYear And rptFlag=@parRptFlag;")
             sb.AppendLine(" Insert Into codReportMemo (rptYear, rptFlag, memoNo, memoKeys, memoContent)")
-            sb.AppendLine(" Select M.memoYear, '" & parRptFlag & "', M.memoNo, M.memoKeys, M.memoContent From " & parMemoTable & " M")
+            sb.AppendLine(" Select M.memoYear, @parRptFlag, M.memoNo, M.memoKeys, M.memoContent From " & parMemoTable & " M")
             sb.AppendLine(" Where M.memoYear=@parYear And M.memoKeys In (Select R.MemoKeys From " & parRelTable & " R")
             sb.AppendLine("   Join " & parDataTable & " D On R.PrjCaseKeys=CONCAT(D.prjYear, ':', D.prjCaseNo) Where D.prjYear=@parYear)")
             sp.Add(DBSQLTool.GetSqlParameter("@parYear", parYear, SqlDbType.SmallInt))
+            sp.Add(DBSQLTool.GetSqlParameter("@parRptFlag", parRptFlag, SqlDbType.VarChar))
             DBSQLTool.GetDBExec(sb.ToString, sp)
         End Sub
     End Class
@@ -113,7 +108,7 @@ Namespace DB.DALRIVIKFun5.DAT
 
         ''' <summary>The year's memo notes of report 6.</summary>
         Public Shared Function GetAllMemoDT(ByVal parYear As Integer) As DataTable
-            Return RptActSql.GetMemoDT("ficEntrustMemo", parYear)
+            Return DB.CDCFun5.DAT.DAL.ficEntrustMemo.GetSelectDT(parYear)
         End Function
 
         Public Shared Sub UpdateCodReportMemo(ByVal parYear As Integer)
@@ -149,7 +144,7 @@ Namespace DB.DALRIVIKFun5.DAT
 
         ''' <summary>The year's memo notes of report 7.</summary>
         Public Shared Function GetAllMemoDT(ByVal parYear As Integer) As DataTable
-            Return RptActSql.GetMemoDT("ficSubsidyMemo", parYear)
+            Return DAL.ficSubsidyMemo.GetSelectDT(parYear)
         End Function
 
         Public Shared Sub UpdateCodReportMemo(ByVal parYear As Integer)
