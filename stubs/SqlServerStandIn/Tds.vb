@@ -9,7 +9,6 @@ Imports System.Text
 
 Public Class TdsMessage
     Public Type As Byte
-    Public Status As Byte
     Public Data As Byte()
 End Class
 
@@ -32,10 +31,9 @@ Public Class TdsConnection
         Do
             If Not ReadExact(header, 8) Then Return Nothing
             Dim length = (CInt(header(2)) << 8) Or header(3)
-            If length < 8 Then Throw New InvalidDataException("bad TDS packet length")
             Dim payload(length - 9) As Byte
             If Not ReadExact(payload, length - 8) Then Return Nothing
-            If body.Length = 0 Then msg.Type = header(0) : msg.Status = header(1)
+            msg.Type = header(0)
             body.Write(payload, 0, payload.Length)
             If (header(1) And 1) <> 0 Then Exit Do
         Loop
@@ -81,10 +79,6 @@ Public Class TdsConnection
         _stream.Flush()
     End Sub
 
-    Private Sub MaybeFlush()
-        If _out.Length > PacketSize * 4 Then SendPackets(False)
-    End Sub
-
     Public Sub WriteByte(b As Integer)
         _out.WriteByte(CByte(b And &HFF))
     End Sub
@@ -102,13 +96,7 @@ Public Class TdsConnection
     End Sub
     ''' <summary>B_VARCHAR: one-byte length in characters, then UCS-2.</summary>
     Public Sub WriteBVarChar(s As String)
-        If s.Length > 255 Then s = s.Substring(0, 255)
         WriteByte(s.Length) : WriteBytes(Encoding.Unicode.GetBytes(s))
-    End Sub
-    ''' <summary>US_VARCHAR: two-byte length in characters, then UCS-2.</summary>
-    Public Sub WriteUsVarChar(s As String)
-        If s.Length > 65535 Then s = s.Substring(0, 65535)
-        WriteUInt16(s.Length) : WriteBytes(Encoding.Unicode.GetBytes(s))
     End Sub
 
     ' ---- tokens ----
@@ -131,8 +119,7 @@ Public Class TdsConnection
         WriteBytes(New Byte() {15, 0, &H7, &HD0})
     End Sub
 
-    Public Const DoneMore As Integer = &H1, DoneError As Integer = &H2, DoneInXact As Integer = &H4
-    Public Const DoneCount As Integer = &H10, DoneAttn As Integer = &H20
+    Public Const DoneMore As Integer = &H1, DoneError As Integer = &H2, DoneCount As Integer = &H10
     Public Const TokDone As Integer = &HFD, TokDoneProc As Integer = &HFE, TokDoneInProc As Integer = &HFF
 
     Public Sub Done(token As Integer, status As Integer, curCmd As Integer, count As Long)
@@ -145,11 +132,11 @@ Public Class TdsConnection
 
     Public Sub ErrorToken(number As Integer, severity As Integer, message As String)
         Dim server = "SqlServerStandIn"
-        If message.Length > 4000 Then message = message.Substring(0, 4000)
         WriteByte(&HAA)
         WriteUInt16(4 + 1 + 1 + 2 + message.Length * 2 + 1 + server.Length * 2 + 1 + 4)
         WriteInt32(number) : WriteByte(1) : WriteByte(severity)
-        WriteUsVarChar(message) : WriteBVarChar(server) : WriteBVarChar("") : WriteInt32(1)
+        WriteUInt16(message.Length) : WriteBytes(Encoding.Unicode.GetBytes(message))
+        WriteBVarChar(server) : WriteBVarChar("") : WriteInt32(1)
     End Sub
 
     ''' <summary>Collation of the answers and the default for VARCHAR: Chinese_Taiwan_Stroke_CI_AS
@@ -164,13 +151,9 @@ Public Class TdsConnection
                 Case ColKind.Int2 : WriteByte(&H26) : WriteByte(2)
                 Case ColKind.Int4 : WriteByte(&H26) : WriteByte(4)
                 Case ColKind.Int8 : WriteByte(&H26) : WriteByte(8)
-                Case ColKind.Bit : WriteByte(&H68) : WriteByte(1)
-                Case ColKind.Flt4 : WriteByte(&H6D) : WriteByte(4)
-                Case ColKind.Flt8 : WriteByte(&H6D) : WriteByte(8)
                 Case ColKind.Dec : WriteByte(&H6A) : WriteByte(17) : WriteByte(38) : WriteByte(c.Scale)
                 Case ColKind.DateTime : WriteByte(&H6F) : WriteByte(8)
-                Case ColKind.Binary : WriteByte(&HA5) : WriteUInt16(If(c.IsMax, &HFFFF, 8000))
-                Case Else : WriteByte(&HE7) : WriteUInt16(If(c.IsMax, &HFFFF, 8000)) : WriteBytes(Collation)
+                Case Else : WriteByte(&HE7) : WriteUInt16(8000) : WriteBytes(Collation)
             End Select
             WriteBVarChar(c.Name)
         Next
@@ -181,51 +164,28 @@ Public Class TdsConnection
         For i = 0 To cols.Count - 1
             Dim c = cols(i), v = values(i)
             If v Is Nothing Then
-                Select Case c.Kind
-                    Case ColKind.NVarChar, ColKind.Binary
-                        If c.IsMax Then WriteInt64(-1) Else WriteUInt16(&HFFFF)
-                    Case Else : WriteByte(0)
-                End Select
+                If c.Kind = ColKind.NVarChar Then WriteUInt16(&HFFFF) Else WriteByte(0)
                 Continue For
             End If
             Select Case c.Kind
                 Case ColKind.Int2 : WriteByte(2) : WriteUInt16(CShort(v))
                 Case ColKind.Int4 : WriteByte(4) : WriteInt32(CInt(v))
                 Case ColKind.Int8 : WriteByte(8) : WriteInt64(CLng(v))
-                Case ColKind.Bit : WriteByte(1) : WriteByte(If(CBool(v), 1, 0))
-                Case ColKind.Flt4 : WriteByte(4) : WriteBytes(BitConverter.GetBytes(CSng(v)))
-                Case ColKind.Flt8 : WriteByte(8) : WriteBytes(BitConverter.GetBytes(CDbl(v)))
                 Case ColKind.Dec : WriteDecimal(CDec(v), c.Scale)
                 Case ColKind.DateTime : WriteDateTime(CDate(v))
-                Case ColKind.Binary : WriteVar(DirectCast(v, Byte()), c.IsMax)
-                Case Else : WriteVar(Encoding.Unicode.GetBytes(CStr(v)), c.IsMax)
+                Case Else
+                    Dim b = Encoding.Unicode.GetBytes(CStr(v))
+                    WriteUInt16(b.Length) : WriteBytes(b)
             End Select
         Next
-        MaybeFlush()
-    End Sub
-
-    Private Sub WriteVar(b As Byte(), isMax As Boolean)
-        If isMax Then
-            WriteInt64(b.Length)
-            If b.Length > 0 Then WriteInt32(b.Length) : WriteBytes(b)
-            WriteInt32(0)
-        Else
-            WriteUInt16(b.Length) : WriteBytes(b)
-        End If
+        If _out.Length > PacketSize * 4 Then SendPackets(False)
     End Sub
 
     Private Sub WriteDecimal(v As Decimal, scale As Integer)
         Dim bits = Decimal.GetBits(v)
         Dim valueScale = (bits(3) >> 16) And &HFF
         Dim mant = New BigInteger(CLng(bits(2)) And &HFFFFFFFFL) << 64 Or New BigInteger(CLng(bits(1)) And &HFFFFFFFFL) << 32 Or New BigInteger(CLng(bits(0)) And &HFFFFFFFFL)
-        If scale >= valueScale Then
-            mant *= BigInteger.Pow(10, scale - valueScale)
-        Else
-            Dim div = BigInteger.Pow(10, valueScale - scale)
-            Dim remainder As BigInteger
-            mant = BigInteger.DivRem(mant, div, remainder)
-            If remainder * 2 >= div Then mant += 1
-        End If
+        mant *= BigInteger.Pow(10, scale - valueScale)
         Dim bytes = mant.ToByteArray()
         WriteByte(17) : WriteByte(If(v < 0, 0, 1))
         For i = 0 To 15
@@ -246,20 +206,15 @@ Public Enum ColKind
     Int2
     Int4
     Int8
-    Bit
-    Flt4
-    Flt8
     Dec
     DateTime
     NVarChar
-    Binary
 End Enum
 
 Public Class ResultColumn
     Public Name As String
     Public Kind As ColKind
     Public Scale As Integer
-    Public IsMax As Boolean
 End Class
 
 ''' <summary>Reads the fields of a client message.</summary>
@@ -302,16 +257,10 @@ Public Class TdsReader
     Public Function Ucs2(chars As Integer) As String
         Pos += chars * 2 : Return Encoding.Unicode.GetString(_b, Pos - chars * 2, chars * 2)
     End Function
-    Public Function BVarChar() As String
-        Return Ucs2(Byte1())
-    End Function
 
-    ''' <summary>Skips ALL_HEADERS (TDS 7.2+) at the start of a batch, RPC or transaction request.</summary>
+    ''' <summary>Skips ALL_HEADERS at the start of a batch, RPC or transaction request.</summary>
     Public Sub SkipAllHeaders()
-        If _b.Length - Pos >= 4 Then
-            Dim total = BitConverter.ToInt32(_b, Pos)
-            If total >= 4 AndAlso total <= _b.Length - Pos Then Pos += total
-        End If
+        Pos += BitConverter.ToInt32(_b, Pos)
     End Sub
 
     ''' <summary>PLP value (several chunks); Nothing for NULL.</summary>
@@ -338,59 +287,24 @@ Public Module TdsValues
     Private ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
     Private ReadOnly BaseDate As New DateTime(1900, 1, 1)
 
-    ''' <summary>Code page of a TDS collation (LCID of the 5 bytes; sort-id collations are Latin).</summary>
-    Public Function CollationEncoding(coll As Byte()) As Encoding
-        Dim lcid = coll(0) Or (CInt(coll(1)) << 8) Or ((coll(2) And &HF) << 16)
-        Dim cp As Integer
-        If coll(4) <> 0 Then
-            cp = 1252
-        Else
-            Select Case lcid And &HFFFF
-                Case &H404, &HC04, &H1404 : cp = 950
-                Case &H804, &H1004 : cp = 936
-                Case &H411 : cp = 932
-                Case &H412 : cp = 949
-                Case Else : cp = 1252
-            End Select
-        End If
-        Return Encoding.GetEncoding(cp)
-    End Function
-
-    ''' <summary>Reads one RPC parameter (name, status, TYPE_INFO, value).</summary>
+    ''' <summary>Reads one RPC parameter (name, status, TYPE_INFO, value) of the types the
+    ''' project's SqlParameters give: INTN (SmallInt, Int), DECIMALN, DATETIMEN, BIGVARCHAR and
+    ''' NVARCHAR (PLP when longer than 8000 bytes).</summary>
     Public Function ReadParam(r As TdsReader) As RpcParam
-        Dim p As New RpcParam With {.Name = r.BVarChar()}
+        Dim p As New RpcParam With {.Name = r.Ucs2(r.Byte1())}
         r.Byte1() ' status flags
         Dim t = r.Byte1()
         Dim v As Object = Nothing
         Select Case t
-            Case &H1F ' NULL
-            Case &H30 : v = CLng(r.Byte1())
-            Case &H32 : v = r.Byte1() <> 0
-            Case &H34 : v = CLng(r.Int16())
-            Case &H38 : v = CLng(r.Int32())
-            Case &H7F : v = r.Int64()
-            Case &H3B : v = BitConverter.ToSingle(r.Bytes(4), 0)
-            Case &H3E : v = BitConverter.ToDouble(r.Bytes(8), 0)
-            Case &H3D : v = ReadDateTime(r, 8)
-            Case &H3A : v = ReadDateTime(r, 4)
-            Case &H3C : v = ReadMoney(r, 8)
-            Case &H7A : v = ReadMoney(r, 4)
-            Case &H26, &H68, &H6D, &H6E, &H6F, &H24
-                Dim size = r.Byte1()
-                If t = &H26 Then t = If(size = 1, &H30, If(size = 2, &H34, If(size = 8, &H7F, &H38)))
+            Case &H26 ' INTN
+                r.Byte1()
                 Dim n = r.Byte1()
-                If n > 0 Then
-                    Select Case t
-                        Case &H30, &H34, &H38, &H7F
-                            v = If(n = 1, CLng(r.Byte1()), If(n = 2, CLng(r.Int16()), If(n = 4, CLng(r.Int32()), r.Int64())))
-                        Case &H68 : v = r.Byte1() <> 0
-                        Case &H6D : v = If(n = 4, CDbl(BitConverter.ToSingle(r.Bytes(4), 0)), BitConverter.ToDouble(r.Bytes(8), 0))
-                        Case &H6E : v = ReadMoney(r, n)
-                        Case &H6F : v = ReadDateTime(r, n)
-                        Case Else : v = New Guid(r.Bytes(16))
-                    End Select
-                End If
-            Case &H6A, &H6C, &H37, &H3F
+                If n = 2 Then v = CLng(r.Int16())
+                If n = 4 Then v = CLng(r.Int32())
+            Case &H6F ' DATETIMEN
+                r.Byte1()
+                If r.Byte1() = 8 Then v = BaseDate.AddDays(r.Int32()).AddMilliseconds(Math.Round(r.UInt32() * 10.0 / 3.0))
+            Case &H6A, &H6C ' DECIMALN, NUMERICN
                 r.Byte1() : r.Byte1()
                 Dim scale = r.Byte1()
                 Dim n = r.Byte1()
@@ -399,31 +313,10 @@ Public Module TdsValues
                     Dim mag = r.Bytes(n - 1).Concat(New Byte(15) {}).ToArray()
                     v = New Decimal(BitConverter.ToInt32(mag, 0), BitConverter.ToInt32(mag, 4), BitConverter.ToInt32(mag, 8), negative, CByte(scale))
                 End If
-            Case &H28 ' DATEN
-                Dim n = r.Byte1()
-                If n > 0 Then v = New DateTime(1, 1, 1).AddDays(ReadUInt(r, 3)).Date
-            Case &H29, &H2A, &H2B ' TIMEN, DATETIME2N, DATETIMEOFFSETN
-                Dim scale = r.Byte1()
-                Dim n = r.Byte1()
-                If n > 0 Then
-                    Dim timeLen = If(scale <= 2, 3, If(scale <= 4, 4, 5))
-                    Dim time = TimeSpan.FromTicks(CLng(ReadUInt(r, timeLen) * Math.Pow(10, 7 - scale)))
-                    If t = &H29 Then
-                        v = time.ToString("c", Inv)
-                    Else
-                        Dim d = New DateTime(1, 1, 1).AddDays(ReadUInt(r, 3)).Add(time)
-                        If t = &H2B Then r.UInt16() : d = New DateTimeOffset(d, TimeSpan.Zero).ToLocalTime().DateTime
-                        v = d
-                    End If
-                End If
-            Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD
+            Case &HA7, &HE7 ' BIGVARCHAR (code page 950 of the collation the login sent), NVARCHAR
                 Dim maxLen = r.UInt16()
-                Dim enc As Encoding = Nothing
-                If t = &HE7 OrElse t = &HEF Then
-                    r.Bytes(5) : enc = Encoding.Unicode
-                ElseIf t = &HA7 OrElse t = &HAF Then
-                    enc = CollationEncoding(r.Bytes(5))
-                End If
+                r.Bytes(5) ' collation
+                Dim enc = If(t = &HE7, Encoding.Unicode, Encoding.GetEncoding(950))
                 Dim data As Byte()
                 If maxLen = &HFFFF Then
                     data = r.Plp()
@@ -431,76 +324,23 @@ Public Module TdsValues
                     Dim n = r.UInt16()
                     data = If(n = &HFFFF, Nothing, r.Bytes(n))
                 End If
-                If data IsNot Nothing Then v = If(enc Is Nothing, CObj(data), enc.GetString(data))
-            Case &H23, &H63, &H22 ' TEXT, NTEXT, IMAGE
-                r.Int32()
-                Dim enc As Encoding = Nothing
-                If t = &H63 Then r.Bytes(5) : enc = Encoding.Unicode
-                If t = &H23 Then enc = CollationEncoding(r.Bytes(5))
-                Dim n = r.Int32()
-                If n >= 0 Then
-                    Dim data = r.Bytes(n)
-                    v = If(enc Is Nothing, CObj(data), enc.GetString(data))
-                End If
-            Case Else
-                Throw New NotSupportedException($"The stand-in does not take parameters of TDS type 0x{t:X2} ({p.Name}).")
+                If data IsNot Nothing Then v = enc.GetString(data)
         End Select
         p.Value = v
-        p.Literal = ToLiteral(v, t)
+        p.Literal = ToLiteral(v)
         Return p
     End Function
 
-    Private Function ReadUInt(r As TdsReader, n As Integer) As Long
-        Dim v As Long = 0
-        For i = 0 To n - 1
-            v = v Or (CLng(r.Byte1()) << (8 * i))
-        Next
-        Return v
-    End Function
-
-    Private Function ReadDateTime(r As TdsReader, n As Integer) As DateTime
-        If n = 4 Then
-            Dim days = r.UInt16(), minutes = r.UInt16()
-            Return BaseDate.AddDays(days).AddMinutes(minutes)
-        End If
-        Dim d = r.Int32()
-        Dim ticks = r.UInt32()
-        Return BaseDate.AddDays(d).AddMilliseconds(Math.Round(ticks * 10.0 / 3.0))
-    End Function
-
-    Private Function ReadMoney(r As TdsReader, n As Integer) As Decimal
-        If n = 4 Then Return r.Int32() / 10000D
-        Dim hi = r.Int32()
-        Dim lo = r.UInt32()
-        Return ((CLng(hi) << 32) Or lo) / 10000D
-    End Function
-
-    ''' <summary>SQL literal for a parameter value. Strings and bits are untyped literals, so that
-    ''' PostgreSQL converts them to the column they meet, as SQL Server converts them.</summary>
-    Public Function ToLiteral(v As Object, tdsType As Integer) As String
-        If v Is Nothing Then Return "NULL"
+    ''' <summary>SQL literal for a parameter value. Strings are untyped literals, so that PostgreSQL
+    ''' converts them to the column they meet, as SQL Server converts them.</summary>
+    Public Function ToLiteral(v As Object) As String
         Select Case True
-            Case TypeOf v Is Boolean : Return If(CBool(v), "'1'", "'0'")
-            Case TypeOf v Is Long
-                Dim l = CLng(v).ToString(Inv)
-                Select Case tdsType
-                    Case &H30, &H34 : Return "CAST(" & l & " AS smallint)"
-                    Case &H7F : Return "CAST(" & l & " AS bigint)"
-                    Case Else : Return If(l.StartsWith("-"), "(" & l & ")", l)
-                End Select
-            Case TypeOf v Is Decimal
-                Dim d = CDec(v)
-                Return If(d < 0, "(" & d.ToString(Inv) & ")", d.ToString(Inv))
-            Case TypeOf v Is Double : Return "CAST('" & CDbl(v).ToString("R", Inv) & "' AS double precision)"
-            Case TypeOf v Is Single : Return "CAST('" & CSng(v).ToString("R", Inv) & "' AS real)"
+            Case v Is Nothing : Return "NULL"
+            Case TypeOf v Is Long : Return If(CLng(v) < 0, "(" & CLng(v).ToString(Inv) & ")", CLng(v).ToString(Inv))
+            Case TypeOf v Is Decimal : Return If(CDec(v) < 0, "(" & CDec(v).ToString(Inv) & ")", CDec(v).ToString(Inv))
             Case TypeOf v Is DateTime
-                Dim d = CDate(v)
-                If tdsType = &H28 Then Return "CAST('" & d.ToString("yyyy-MM-dd", Inv) & "' AS date)"
-                Return "CAST('" & d.ToString("yyyy-MM-dd HH:mm:ss.FFFFFFF", Inv).TrimEnd("."c) & "' AS timestamp)"
-            Case TypeOf v Is Byte()
-                Return "CAST('\x" & Convert.ToHexString(DirectCast(v, Byte())) & "' AS bytea)"
-            Case Else
-                Return "'" & v.ToString().Replace(ChrW(0), "").Replace("'", "''") & "'"
+                Return "CAST('" & CDate(v).ToString("yyyy-MM-dd HH:mm:ss.FFFFFFF", Inv).TrimEnd("."c) & "' AS timestamp)"
+            Case Else : Return "'" & CStr(v).Replace(ChrW(0), "").Replace("'", "''") & "'"
         End Select
     End Function
 End Module
