@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" CodeBehind="FrmCopyData.aspx.vb" Inherits="UI.SelteZa.Web.FrmCopyData" %>
+<%@ Page AutoEventWireup="false" ContentType="text/html; charset=utf-8" CodeBehind="FrmCopyData.aspx.vb" Inherits="UI.SelteZa.Web.FrmCopyData" %>
 <%@ Register Assembly="WebStandIns" Namespace="ComponentArt.Web.UI" TagPrefix="ca" %>
 <!DOCTYPE html>
 <html>

@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" CodeBehind="FrmEntrustData.aspx.vb" Inherits="UI.SelteZa.Web.FrmEntrustData" %>
+<%@ Page AutoEventWireup="false" ContentType="text/html; charset=utf-8" CodeBehind="FrmEntrustData.aspx.vb" Inherits="UI.SelteZa.Web.FrmEntrustData" %>
 <%@ Register Assembly="UISelteZaLibs" Namespace="Sys.FileUploadManager.ServerControl" TagPrefix="fum" %>
 <%@ Register Assembly="WebStandIns" Namespace="ComponentArt.Web.UI" TagPrefix="ca" %>
 <!DOCTYPE html>

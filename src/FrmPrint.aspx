@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" CodeBehind="FrmPrint.aspx.vb" Inherits="UI.SelteZa.Web.FrmPrint" %>
+<%@ Page AutoEventWireup="false" ContentType="text/html; charset=utf-8" CodeBehind="FrmPrint.aspx.vb" Inherits="UI.SelteZa.Web.FrmPrint" %>
 <%@ Register Assembly="WebStandIns" Namespace="ComponentArt.Web.UI" TagPrefix="ca" %>
 <!DOCTYPE html>
 <html>

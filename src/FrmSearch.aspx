@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" CodeBehind="FrmSearch.aspx.vb" Inherits="UI.SelteZa.Web.FrmSearch" %>
+<%@ Page AutoEventWireup="false" ContentType="text/html; charset=utf-8" CodeBehind="FrmSearch.aspx.vb" Inherits="UI.SelteZa.Web.FrmSearch" %>
 <!DOCTYPE html>
 <html>
 <head><meta charset="utf-8" /><title>業務單位作業區</title></head>

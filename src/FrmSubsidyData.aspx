@@ -1,4 +1,4 @@
-<%@ Page AutoEventWireup="false" CodeBehind="FrmSubsidyData.aspx.vb" Inherits="UI.SelteZa.Web.FrmSubsidyData" %>
+<%@ Page AutoEventWireup="false" ContentType="text/html; charset=utf-8" CodeBehind="FrmSubsidyData.aspx.vb" Inherits="UI.SelteZa.Web.FrmSubsidyData" %>
 <%@ Register Assembly="UISelteZaLibs" Namespace="Sys.FileUploadManager.ServerControl" TagPrefix="fum" %>
 <!DOCTYPE html>
 <html>
