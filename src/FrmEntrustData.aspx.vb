@@ -306,7 +306,7 @@ Public Class FrmEntrustData
         SetCtrlVal("CBjudge_n", False)  ' 委託事項(評審)
         SetCtrlVal("CBproc_s", False)  ' 委託事項(其他委託)
         SetCtrlVal("CBproc_p", False)  ' 委託事項(其他委託)
-        SetCtrlVal("CBproc_p", False)  ' 委託事項(其他委託)
+        SetCtrlVal("CBproc_o", False)  ' 委託事項(其他委託)
         SetCtrlVal("CBcheck_y", False)  ' 是否派員就地抽查:1.是2.否註7
         SetCtrlVal("CBcheck_n", False)  ' 是否派員就地抽查:1.是2.否註7
         SetCtrlVal("TBmemo1", "")  ' 備註
@@ -401,7 +401,7 @@ Public Class FrmEntrustData
             trans.Commit()
 
             WebMsgBox.Show("存檔成功。")
-            LoadData()
+            BindData()
 
         Catch ex As Exception
             trans.Rollback()
@@ -598,7 +598,7 @@ Public Class FrmEntrustData
             .AppendLine("  PayName = @parPayName")
             .AppendLine(", acmMemo = @paracmMemo, V2Money = @parV2Money")
             .AppendLine(", ContractDate = @parContractDate, ContractBDate = @parContractBDate")
-            .AppendLine(", ContractEDate = @parContractEDate, ContractEDateMemo = @parContractEDateMemo")
+            .AppendLine(", ContractEDate = @parContractEDate, ContractEDateMemo = IsNull(@parContractEDateMemo, ContractEDateMemo)")
             .AppendLine(", gov_y = @pargov_y, gov_n = @pargov_n")
             .AppendLine(", auth_a = @parauth_a, auth_s = @parauth_s")
             .AppendLine(", auth_o = @parauth_o, report_y = @parreport_y")
@@ -606,11 +606,12 @@ Public Class FrmEntrustData
             .AppendLine(", judge_n = @parjudge_n, proc_s = @parproc_s")
             .AppendLine(", proc_p = @parproc_p, proc_o = @parproc_o")
             .AppendLine(", check_y = @parcheck_y, check_n = @parcheck_n")
-            .AppendLine(", memo1 = @parmemo1, CreateDTime = @parCreateDTime")
+            .AppendLine(", memo1 = @parmemo1, CreateDTime = IsNull(@parCreateDTime, CreateDTime)")
             .AppendLine(", ModifyDTime = @parModifyDTime")
             .AppendLine(", ModifyUser = @parModifyUser")
-            .AppendLine(", PassDate = @parPassDate, PassDTime = @parPassDTime")
-            .AppendLine(", attachFilesCode = @parattachFilesCode, attachMemo = @parattachMemo")
+            .AppendLine(", PassFlag = @parPassFlag, PassUser = @parPassUser")
+            .AppendLine(", PassDate = @parPassDate, PassDTime = IsNull(@parPassDTime, PassDTime)")
+            .AppendLine(", attachFilesCode = @parattachFilesCode, attachMemo = IsNull(@parattachMemo, attachMemo)")
             .AppendLine(", NoV2MoneyFlag = @parNoV2MoneyFlag")
             .AppendLine(", NoContractDateFlag = @parNoContractDateFlag, NoContractBDateFlag = @parNoContractBDateFlag")
             .AppendLine(", NoContractEDateFlag = @parNoContractEDateFlag")

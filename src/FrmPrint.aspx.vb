@@ -296,7 +296,7 @@ Partial Class FrmPrint
                 strBDate = StrToDate(DateStr, 31)
             End If
             strWhere = strWhere & _
-                "  AND (ISNULL( A.plnCreateDate,'')<='" & strBDate & "' AND ( ISNULL(A.plnStopFlag,'')<>'Y' OR A.plnStopDate>'" & strEDate & "') "
+                "  AND (ISNULL( A.plnCreateDate,'')<='" & strBDate & "' AND ( ISNULL(A.plnStopFlag,'')<>'Y' OR A.plnStopDate>'" & strEDate & "')) "
         End If
 
         If Code <> Nothing Then
@@ -406,7 +406,7 @@ Partial Class FrmPrint
                     Call UpdateEntrustFileMemo(intDefYear)
 
                     dcTable = DB.SelteZa.DAT.Report6.ShowRpt06(Nothing, TBEDate.Text, _
-                        (intDefYear + 1911) & "/1/1", intDefYear, Nothing, intCodeVer, _
+                        TBBDate.Text, intDefYear, Nothing, intCodeVer, _
                         Nothing, Nothing, DDLBgtDepName.SelectedValue, DDLWorkDepName.SelectedValue, _
                         Nothing, strPlanCode, strOulCode, TBAcmWorkUserName.Text, _
                         Nothing, Nothing, TBAcmWordNum.Text, Nothing _
@@ -429,7 +429,7 @@ Partial Class FrmPrint
                     End If
 
                     objRpt6 = New DB.SelteZa.DAT.Report7
-                    dcTable = objRpt6.ShowRpt07(intDefYear, (intDefYear + 1911) & "/1/1", TBEDate.Text, _
+                    dcTable = objRpt6.ShowRpt07(intDefYear, TBBDate.Text, TBEDate.Text, _
                         strOulCode, intCodeVer, TBAcmWordNum.Text, _
                         DDLBgtDepName.SelectedValue, _
                         DDLWorkDepName.SelectedValue, strPlanCode, _

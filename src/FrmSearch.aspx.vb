@@ -284,9 +284,12 @@ Partial Public Class FrmSearch
             strSql.AppendLine("   Left Join codOutlayCode O On O.codCodeVer=R7.acvOutlayYear And O.oulOutlayCode=R7.acvOutlayCode ")
         End If
 
-        ' The year filter always uses the session year. The date boxes do not limit the rows in
-        ' this text.
+        ' The year filter always uses the session year; the date boxes limit the rows by their
+        ' accounting date (report 6 acpMarkDate, report 7 markdate), as the printed report does.
         strSql.AppendLine("   Where prjYear=@parAcmYear")
+        Dim strMarkDate As String = If(DDLRptName.SelectedValue = "7", "markdate", "acpMarkDate")
+        If TBBDate.Text <> Nothing Then strSql.Append(" And (" & strMarkDate & " Is Null Or " & strMarkDate & " >= @SDate) " & vbCrLf)
+        If TBEDate.Text <> Nothing Then strSql.Append(" And (" & strMarkDate & " Is Null Or " & strMarkDate & " <= @EDate) " & vbCrLf)
 
         If DDLStatus.SelectedValue <> "" Then
 
@@ -349,6 +352,9 @@ Partial Public Class FrmSearch
 
         If TBAcmWordNum.Text <> "" Then strSql.Append(" And acmWordNum =@parAcmWordNum  " & vbCrLf)
         If Trim(TBPayName.Text) <> "" Then strSql.Append(" And PayName Like @parPayName " & vbCrLf)
+        If DDLBgtDepName.SelectedValue <> Nothing Then  '預算單位: the case's, or else the work unit
+            strSql.Append("  And IsNull((Select NullIF(M.acmBgtUnitNo,'') From actMain M Where M.acmYear=prjYear And M.acmNo=" & If(DDLRptName.SelectedValue = "7", "R7", "R6") & ".acmNo), acmWorkUnitNo) = @parAcmBgtDepCode " & vbCrLf)
+        End If
         If DDLWorkDepName.SelectedValue <> Nothing Then    '單位
             strSql.Append("  And  acmWorkUnitNo = @parAcmWorkDepCode " & vbCrLf)
         End If
@@ -528,7 +534,7 @@ Partial Public Class FrmSearch
         ' result is moved back to 4.
         Dim intCnt As Integer = dt.Rows.Count \ DataGrid1.PageSize
         If dt.Rows.Count Mod DataGrid1.PageSize > 0 Then intCnt += 1
-        If e.NewPageIndex > intCnt - 1 Then DataGrid1.CurrentPageIndex = intCnt - 1
+        If e.NewPageIndex > intCnt - 1 Then DataGrid1.CurrentPageIndex = Math.Max(intCnt - 1, 0)
         '-- rebind DataGrid1
         DataGrid1.DataSource = dt
         DataGrid1.DataBind()

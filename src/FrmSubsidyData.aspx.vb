@@ -225,6 +225,9 @@ Partial Public Class FrmSubsidyData
 
         row(FicSubsidyDataFinal.TableColName.PassFlag) = IIf(ObjCtrlTool.GetCtrlVal("CBAccPass") & "" = "True", "1", "0")
 
+        row(FicSubsidyDataFinal.TableColName.ModifyUser) = strDefLoginUserName
+        row(FicSubsidyDataFinal.TableColName.ModifyDTime) = Format(Now(), "yyyy/MM/dd HH:mm:ss")
+
         Dim strAccPassDate As String = ""
         Dim strAccPassUser As String = ""
         Dim strTmp1 As String = ObjCtrlTool.GetCtrlToolTip("CBAccPass")
@@ -263,7 +266,7 @@ Partial Public Class FrmSubsidyData
         Call ObjCtrlTool.SetCtrlVal("TBunfinishmemo", "")
 
         Call ObjCtrlTool.SetCtrlVal("CBcheck_y", False)
-        Call ObjCtrlTool.SetCtrlVal("CBcheck_y", False)
+        Call ObjCtrlTool.SetCtrlVal("CBcheck_n", False)
         Call ObjCtrlTool.SetCtrlVal("CBcheck", False)
         Call ObjCtrlTool.SetCtrlVal("TBmemo1", "")
 
@@ -377,7 +380,7 @@ Partial Public Class FrmSubsidyData
             mySqlTrans.Commit()
             WebMsgBox.Show("存檔成功。")
 
-            Call LoadData()
+            Call BindData()
 
         Catch ex As Exception
             mySqlTrans.Rollback()
@@ -453,11 +456,12 @@ Partial Public Class FrmSubsidyData
             .AppendLine(", " & FicSubsidyDataFinal.TableColName.subsidy_y & " = @par" & FicSubsidyDataFinal.TableColName.subsidy_y & ", " & FicSubsidyDataFinal.TableColName.subsidy_n & " = @par" & FicSubsidyDataFinal.TableColName.subsidy_n & " ")
             .AppendLine(", " & FicSubsidyDataFinal.TableColName.finish_y & " = @par" & FicSubsidyDataFinal.TableColName.finish_y & ", " & FicSubsidyDataFinal.TableColName.finish_n & " = @par" & FicSubsidyDataFinal.TableColName.finish_n & " ")
             .AppendLine(", " & FicSubsidyDataFinal.TableColName.bgt_y & " = @par" & FicSubsidyDataFinal.TableColName.bgt_y & ", " & FicSubsidyDataFinal.TableColName.bgt_n & " = @par" & FicSubsidyDataFinal.TableColName.bgt_n & " ")
-            .AppendLine(", " & FicSubsidyDataFinal.TableColName.unfinishmemo & " = @par" & FicSubsidyDataFinal.TableColName.unfinishmemo & ", " & FicSubsidyDataFinal.TableColName.markdate & " = @par" & FicSubsidyDataFinal.TableColName.markdate & " ")
+            .AppendLine(", " & FicSubsidyDataFinal.TableColName.unfinishmemo & " = @par" & FicSubsidyDataFinal.TableColName.unfinishmemo & ", " & FicSubsidyDataFinal.TableColName.markdate & " = IsNull(@par" & FicSubsidyDataFinal.TableColName.markdate & ", " & FicSubsidyDataFinal.TableColName.markdate & ") ")
             .AppendLine(", " & FicSubsidyDataFinal.TableColName.check_y & " = @par" & FicSubsidyDataFinal.TableColName.check_y & ", " & FicSubsidyDataFinal.TableColName.check_n & " = @par" & FicSubsidyDataFinal.TableColName.check_n & " ")
             .AppendLine(", " & FicSubsidyDataFinal.TableColName.memo1 & " = @par" & FicSubsidyDataFinal.TableColName.memo1 & ", " & FicSubsidyDataFinal.TableColName.subsidykind & " = @par" & FicSubsidyDataFinal.TableColName.subsidykind & " ")
             .AppendLine(", " & FicSubsidyDataFinal.TableColName.ModifyDTime & " = @par" & FicSubsidyDataFinal.TableColName.ModifyDTime & ", " & FicSubsidyDataFinal.TableColName.ModifyUser & " = @par" & FicSubsidyDataFinal.TableColName.ModifyUser & " ")
-            .AppendLine(", " & FicSubsidyDataFinal.TableColName.attachFilesCode & " = @par" & FicSubsidyDataFinal.TableColName.attachFilesCode & ", " & FicSubsidyDataFinal.TableColName.attachMemo & " = @par" & FicSubsidyDataFinal.TableColName.attachMemo & " ")
+            .AppendLine(", " & FicSubsidyDataFinal.TableColName.attachFilesCode & " = @par" & FicSubsidyDataFinal.TableColName.attachFilesCode & ", " & FicSubsidyDataFinal.TableColName.attachMemo & " = IsNull(@par" & FicSubsidyDataFinal.TableColName.attachMemo & ", " & FicSubsidyDataFinal.TableColName.attachMemo & ") ")
+            .AppendLine(", " & FicSubsidyDataFinal.TableColName.PassFlag & " = @par" & FicSubsidyDataFinal.TableColName.PassFlag & " ")
             .AppendLine(", " & FicSubsidyDataFinal.TableColName.PayName & " = @par" & FicSubsidyDataFinal.TableColName.PayName & " ")
             .AppendLine("   Where 1=1")
             .AppendLine("     And " & FicSubsidyDataFinal.TableColName.prjYear & " = @par" & FicSubsidyDataFinal.TableColName.prjYear)

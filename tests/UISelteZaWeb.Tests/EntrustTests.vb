@@ -68,6 +68,7 @@ Public Class EntrustTests
     <Fact>
     Public Sub SaveStoresTheRowItsFileAndMemoKeys()
         Dim b = Setup(False, "3040100")
+        Db.Exec("UPDATE ficEntrustDataFinal SET CreateDTime='2026-01-05'")
         b.Get(Page)
         Dim changes = Answers("115/03/15", "", "CBcheck_y")
         changes("TBMemoKeys") = "a,b"
@@ -78,6 +79,7 @@ Public Class EntrustTests
         Assert.Equal(New DateTime(2026, 3, 15), CDate(row("contractdate")))
         Assert.Equal("V", CStr(row("check_y")))
         Assert.Equal("amy", CStr(row("modifyuser")))
+        Assert.Equal(New DateTime(2026, 1, 5), CDate(row("createdtime")))
         Assert.Equal({"a", "b"}, Db.Rows("SELECT MemoKeys FROM RelEntrustMemoFinal WHERE PrjCaseKeys='115:1' ORDER BY 1").Select(Function(r) CStr(r(0))))
 
         b.Get(Page)
@@ -89,6 +91,17 @@ Public Class EntrustTests
         Assert.Equal({"存檔成功。"}, b.Alerts())
         Assert.Equal(1, Db.Rows("SELECT * FROM RelEntrustMemoFinal").Count)
         Assert.Equal(1, Db.Rows("SELECT * FROM fileDetail").Count)
+
+        ' A reviewer's ticked pass box is stored, and a unit's later save keeps it.
+        Dim reviewer = Browser.SignIn("rex", "R001", "A01")
+        reviewer.Get(Page.Replace("mod=1", "mod=2"))
+        reviewer.Post("BtnSave", New Dictionary(Of String, String) From {{"CBAccPass", "on"}})
+        Assert.Equal({"存檔成功。"}, reviewer.Alerts())
+        Assert.Equal("1", CStr(Db.Rows("SELECT PassFlag FROM ficEntrustDataFinal")(0)(0)))
+        b.Get(Page)
+        b.Post("BtnSave")
+        Assert.Equal({"存檔成功。"}, b.Alerts())
+        Assert.Equal("1", CStr(Db.Rows("SELECT PassFlag FROM ficEntrustDataFinal")(0)(0)))
     End Sub
 
     <Fact>

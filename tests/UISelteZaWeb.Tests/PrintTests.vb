@@ -49,6 +49,14 @@ Public Class PrintTests
         Dim rows = Sheet(b)
         Assert.Single(rows)
         Assert.Contains("Kept", rows(0))
+
+        ' The report starts at the date entered, not at the year's first day.
+        Db.Exec("UPDATE ficSubsidyDataFinal SET markdate=CASE prjCaseNo WHEN 1 THEN timestamp '2026-02-01' ELSE '2026-05-01' END")
+        b.Get("FrmPrint.aspx?MenuID=1703")
+        b.Post("BtnPrint", New Dictionary(Of String, String) From {{"TBBDate", "115/03/01"}})
+        rows = Sheet(b)
+        Assert.Single(rows)
+        Assert.Contains("Kept", rows(0))
     End Sub
 
     <Fact>

@@ -42,6 +42,16 @@ Public Class SearchTests
         Assert.Equal({"W2"}, Listed(b))
         b.Post(b.FieldName("BtnPrint"), New Dictionary(Of String, String) From {{b.FieldName("TBAcmWordNum"), ""}, {b.FieldName("TBAcmMemo"), "Alp"}})
         Assert.Equal({"W1"}, Listed(b))
+
+        ' The date boxes limit the rows by their accounting date; the budget unit is the case's (actMain) or the work unit.
+        Db.Exec("UPDATE ficEntrustDataFinal SET acmNo=prjCaseNo, acpMarkDate=CASE prjCaseNo WHEN 1 THEN timestamp '2026-03-01' ELSE '2026-08-01' END")
+        b.Post(b.FieldName("BtnPrint"), New Dictionary(Of String, String) From {{b.FieldName("TBAcmMemo"), ""}, {b.FieldName("TBBDate"), "115/06/01"}})
+        Assert.Equal({"W2"}, Listed(b))
+        b.Post(b.FieldName("BtnPrint"), New Dictionary(Of String, String) From {{b.FieldName("TBBDate"), "115/01/01"}, {b.FieldName("TBEDate"), "115/06/30"}})
+        Assert.Equal({"W1"}, Listed(b))
+        Db.Exec("INSERT INTO actMain (acmYear, acmNo, acmBgtUnitNo, acmWorkUnitNo) VALUES (115,1,'',''),(115,2,'B02','A01')")
+        b.Post(b.FieldName("BtnPrint"), New Dictionary(Of String, String) From {{b.FieldName("TBEDate"), "115/12/31"}, {b.FieldName("DDLBgtDepName"), "A01"}})
+        Assert.Equal({"W1"}, Listed(b))
     End Sub
 
     <Fact>
@@ -57,6 +67,11 @@ Public Class SearchTests
         Assert.Equal(10, Listed(b).Count)
         b.Post(eventTarget:=Regex.Match(b.Html, "__doPostBack\(&#39;(DataGrid1\$[^&]*)&#39;,&#39;&#39;\)"">&gt;").Groups(1).Value)
         Assert.Equal({"W11", "W12"}, Listed(b))
+        ' A page link after the filters were changed to match nothing shows the empty grid.
+        b.Post(eventTarget:=Regex.Match(b.Html, "__doPostBack\(&#39;(DataGrid1\$[^&]*)&#39;,&#39;&#39;\)"">&lt;").Groups(1).Value,
+               changes:=New Dictionary(Of String, String) From {{b.FieldName("TBPayName"), "none"}})
+        Assert.True(b.Response.IsSuccessStatusCode)
+        Assert.Empty(Listed(b))
     End Sub
 
     <Fact>

@@ -45,16 +45,29 @@ Public Class SubsidyTests
     <Fact>
     Public Sub SaveStoresTheRowItsFileAndMemoKeys()
         Dim b = Setup()
+        Db.Exec("UPDATE ficSubsidyDataFinal SET markdate='2026-04-01'")
         b.Get(Page)
         b.Post("BtnSave", New Dictionary(Of String, String) From {{"CBfinish_y", "on"}, {"CBbgt_y", "on"}, {"CBcheck_n", "on"}, {"TBmemo1", "no visit"}, {"TBMemoKeys", "a,b"}},
                fileField:="FileUploadManagerX1$File1", fileName:="plan.txt", fileText:="plan")
         Assert.Equal({"存檔成功。"}, b.Alerts())
         Dim row = Db.Rows("SELECT * FROM ficSubsidyDataFinal")(0)
-        Assert.Equal({"V", "V", "V", "no visit"}, Db.Texts(row, "finish_y", "bgt_y", "check_n", "memo1"))
+        Assert.Equal({"V", "V", "V", "no visit", "amy"}, Db.Texts(row, "finish_y", "bgt_y", "check_n", "memo1", "modifyuser"))
+        Assert.Equal(New DateTime(2026, 4, 1), CDate(row("markdate")))
         Assert.Equal(2, Db.Rows("SELECT * FROM RelSubSidyMemoFinal WHERE PrjCaseKeys='115:1'").Count)
         b.Get(Page)
         Assert.Contains("<li>plan.txt</li>", b.Html)
         Assert.Equal("a,b", b.Fields()("TBMemoKeys"))
         Assert.True(b.Fields().ContainsKey("CBcheck_n"))
+
+        ' A reviewer's ticked pass box is stored, and a unit's later save keeps it.
+        Dim reviewer = Browser.SignIn("rex", "R001", "A01")
+        reviewer.Get(Page.Replace("mod=1", "mod=2"))
+        reviewer.Post("BtnSave", New Dictionary(Of String, String) From {{"CBAccPass", "on"}})
+        Assert.Equal({"存檔成功。"}, reviewer.Alerts())
+        Assert.Equal("1", CStr(Db.Rows("SELECT PassFlag FROM ficSubsidyDataFinal")(0)(0)))
+        b.Get(Page)
+        b.Post("BtnSave")
+        Assert.Equal({"存檔成功。"}, b.Alerts())
+        Assert.Equal("1", CStr(Db.Rows("SELECT PassFlag FROM ficSubsidyDataFinal")(0)(0)))
     End Sub
 End Class
