@@ -363,7 +363,7 @@ Public Class FrmEntrustData
         Dim dtMemo As DataTable = RelEntrustMemoCollection()
         Dim cn As SqlConnection
         Dim trans As SqlTransaction
-        Dim th As SqlCommand
+        Dim cmd As SqlCommand
         Dim Msg As String
         Dim BolCnPara As Boolean
         Dim fum As Sys.FileUploadManager.ServerControl.FileUploadManagerX
@@ -376,7 +376,7 @@ Public Class FrmEntrustData
             Exit Sub
         End If
 
-        BolCnPara = CheckConnection(th, trans, cn)
+        BolCnPara = CheckConnection(cmd, trans, cn)
 
         Try
             fileKey = ""
@@ -395,7 +395,7 @@ Public Class FrmEntrustData
 
             DeleteRelEntrustMemo(cn, trans)
 
-            DB.CDCFun5.DAT.DAL.RelEntrustMemo.AutoUpdateDataToDBSrv(dtMemo, , th, cn, trans)
+            DB.CDCFun5.DAT.DAL.RelEntrustMemo.AutoUpdateDataToDBSrv(dtMemo, , cmd, cn, trans)
 
             ' Commit the transaction
             trans.Commit()
@@ -409,7 +409,7 @@ Public Class FrmEntrustData
         End Try
 
         If BolCnPara = True Then
-            th.Dispose()
+            cmd.Dispose()
             trans.Dispose()
             cn.Close()
             cn.Dispose()

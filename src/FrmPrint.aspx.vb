@@ -148,42 +148,42 @@ Partial Class FrmPrint
 
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
 
-        Dim strSelectField As String
-        Dim strOulYear As Integer
+        Dim strFilter As String
+        Dim intOulYear As Integer
         Dim strPlanCode As String
         Dim arrPlanCode() As String
 
-        strOulYear = 0
+        intOulYear = 0
         strPlanCode = ""
 
         Select Case strRptFlag
             Case "6"
-                strSelectField = (" And  A.oulOutlayCode Like '0251%' ")
+                strFilter = (" And  A.oulOutlayCode Like '0251%' ")
             Case "7"
-                strSelectField = (" And  A.oulOutlayCode Like '04%'  ")
+                strFilter = (" And  A.oulOutlayCode Like '04%'  ")
         End Select
 
         If (DDLPlanName.SelectedValue <> "") Then
             arrPlanCode = DDLPlanName.SelectedValue.Split(":")
             If UBound(arrPlanCode) = 1 Then
-                strOulYear = CInt(Val(arrPlanCode(0)))
+                intOulYear = CInt(Val(arrPlanCode(0)))
                 strPlanCode = arrPlanCode(1)
             Else
-                strOulYear = intDefYear
+                intOulYear = intDefYear
                 strPlanCode = ""
             End If
         Else
-            strOulYear = intDefYear
+            intOulYear = intDefYear
             strPlanCode = ""
         End If
 
         SetItems(DDLOul, BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT " & _
                " LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", _
-           strOulYear, Nothing, strPlanCode, Nothing, CStr(Date.Today.Date), Nothing, ":", True, Nothing, strSelectField, Nothing), "......", Nothing, False, False)
+           intOulYear, Nothing, strPlanCode, Nothing, CStr(Date.Today.Date), Nothing, ":", True, Nothing, strFilter, Nothing), "......", Nothing, False, False)
 
         If parOulCode <> Nothing Then
             DDLOul.SelectedIndex = FindIdx(DDLOul.Items, _
-             CStr(IIf(strOulYear = 0, CStr(intDefYear) & ":" & parOulCode, CStr(strOulYear) & ":" & parOulCode)), False)
+             CStr(IIf(intOulYear = 0, CStr(intDefYear) & ":" & parOulCode, CStr(intOulYear) & ":" & parOulCode)), False)
         End If
 
     End Sub
@@ -363,12 +363,12 @@ Partial Class FrmPrint
 
     Protected Sub BtnPrint_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BtnPrint.Click
 
-        Dim dcTable, parMemoDT As DataTable
+        Dim dcTable, dtMemo As DataTable
         Dim strMemoFieldName As String
         Dim strOulCode As String
         Dim intCodeVer As Integer = 0
         Dim strPlanCode As String
-        Dim objRpt6 As DB.SelteZa.DAT.Report7
+        Dim objRpt7 As DB.SelteZa.DAT.Report7
         Dim tmpEx As Exception
         Dim strRptFileName As String
 
@@ -413,7 +413,7 @@ Partial Class FrmPrint
                         , False, False, False, False, ", * ", _
                         Nothing, Nothing, -1, -1, Nothing, TBPayName.Text, DDLPassFlag.SelectedValue, Nothing)
 
-                    parMemoDT = DB.DALRIVIKFun5.DAT.Report6.GetAllMemoDT(intDefYear)
+                    dtMemo = DB.DALRIVIKFun5.DAT.Report6.GetAllMemoDT(intDefYear)
                     Call DB.DALRIVIKFun5.DAT.Report6.UpdateCodReportMemo(intDefYear)
 
                     strMemoFieldName = "DataNo"
@@ -428,15 +428,15 @@ Partial Class FrmPrint
                         strOulCode = "04"
                     End If
 
-                    objRpt6 = New DB.SelteZa.DAT.Report7
-                    dcTable = objRpt6.ShowRpt07(intDefYear, TBBDate.Text, TBEDate.Text, _
+                    objRpt7 = New DB.SelteZa.DAT.Report7
+                    dcTable = objRpt7.ShowRpt07(intDefYear, TBBDate.Text, TBEDate.Text, _
                         strOulCode, intCodeVer, TBAcmWordNum.Text, _
                         DDLBgtDepName.SelectedValue, _
                         DDLWorkDepName.SelectedValue, strPlanCode, _
                         DDLMoneyKind.SelectedValue, TBPayName.Text, DDLPassFlag.SelectedValue, TBAcmWorkUserName.Text)
-                    objRpt6 = Nothing
+                    objRpt7 = Nothing
 
-                    parMemoDT = DB.DALRIVIKFun5.DAT.Report7.GetAllMemoDT(intDefYear)
+                    dtMemo = DB.DALRIVIKFun5.DAT.Report7.GetAllMemoDT(intDefYear)
                     Call DB.DALRIVIKFun5.DAT.Report7.UpdateCodReportMemo(intDefYear)
 
                     strMemoFieldName = "DataNo"

@@ -24,7 +24,7 @@ Partial Public Class FrmSearch
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim intCnt As Integer
-        Dim strKeys As String
+        Dim strMenuID As String
         Dim objSL As SortedList
 
         ' The session check runs before any Session value below is read.
@@ -36,11 +36,11 @@ Partial Public Class FrmSearch
         strLogingUserName = CStr(Session("Login_UserName"))
 
         '-----  權限控管 Start -----
-        strKeys = Request.QueryString("MenuID")   'Menu
+        strMenuID = Request.QueryString("MenuID")   'Menu
         ' A VB String compared with Nothing is treated as "", so an empty MenuID is also refused.
-        If strKeys <> Nothing Then
+        If strMenuID <> Nothing Then
             '做權限判斷
-            objSL = SysDataDT.GetMenuModeDT(strKeys, Nothing)
+            objSL = SysDataDT.GetMenuModeDT(strMenuID, Nothing)
             '以 PK_MnuNo 來判斷 有JOIN 到 Select 才會有資料
             If objSL("PK_MnuNo") & "" = "" Then
                 ToolsFun.WebMsgFun.Show("您沒有權限進入此單元。")
@@ -163,12 +163,12 @@ Partial Public Class FrmSearch
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
         Dim intAcvOutlayYear As Integer = 0
         Dim strAcvPlanCode As String = ""
-        Dim strCodeVer As String = ""
+        Dim strFilter As String = ""
 
         If DDLRptName.SelectedValue = "6" Then
-            strCodeVer = " And (A.oulOutlayCode Like '0251%') "
+            strFilter = " And (A.oulOutlayCode Like '0251%') "
         Else
-            strCodeVer = " And (A.oulOutlayCode Like '04%' ) "
+            strFilter = " And (A.oulOutlayCode Like '04%' ) "
         End If
 
         If DDLPlanName.SelectedValue <> "" Then
@@ -188,7 +188,7 @@ Partial Public Class FrmSearch
         ToolsFun.WebDDListFun.SetItems(DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT( _
                        " DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", _
                         intAcvOutlayYear, Nothing, strAcvPlanCode, Nothing, Date.Today.Date, Nothing, ":", _
-                        True, Nothing, strCodeVer, Nothing), "......", Nothing, False, False)
+                        True, Nothing, strFilter, Nothing), "......", Nothing, False, False)
 
         If parOulCode <> Nothing Then
             ' With no plan year, the session year forms the key. For example, 113 and "0251" give
@@ -373,17 +373,17 @@ Partial Public Class FrmSearch
             End If
         End If
 
-        Dim blnAcmYear As Boolean = False
+        Dim blnAcvOutlayYear As Boolean = False
         Dim strOulCode As String = DDLOul.SelectedValue
         Dim strPlnCode As String = DDLPlanName.SelectedValue
-        Dim intAcmYear As Integer
+        Dim intAcvOutlayYear As Integer
 
         ' Outlay values arrive as "version:code", the same shape as the Code column built in
         ' LoadOulData. With no outlay chosen, the report's whole prefix is used, so results stay
         ' inside that report's category.
         If strOulCode <> Nothing Then
             If strOulCode.IndexOf(":") >= 0 Then
-                intAcmYear = CInt(strOulCode.Split(":"c)(0))
+                intAcvOutlayYear = CInt(strOulCode.Split(":"c)(0))
                 strOulCode = strOulCode.Split(":"c)(1)
             End If
         Else
@@ -397,7 +397,7 @@ Partial Public Class FrmSearch
         ' When both an outlay and a plan are chosen, the plan's year replaces the outlay's year.
         If strPlnCode <> Nothing Then
             If strPlnCode.IndexOf(":") >= 0 Then
-                intAcmYear = CInt(strPlnCode.Split(":"c)(0))
+                intAcvOutlayYear = CInt(strPlnCode.Split(":"c)(0))
                 strPlnCode = strPlnCode.Split(":"c)(1)
             End If
         End If
@@ -456,18 +456,18 @@ Partial Public Class FrmSearch
                 ' Both sides get a wildcard, so any payee containing the typed text matches.
                 If Trim(TBPayName.Text) <> "" Then .Add(New SqlParameter("@parPayName", "%" & TBPayName.Text & "%"))
                 If Trim(TBWorkUserName.Text) <> "" Then .Add(New SqlParameter("@parWorkUserNo", "%" & TBWorkUserName.Text & "%"))
-                ' blnAcmYear keeps @parAcvOutlayYear from being added a second time in the plan
+                ' blnAcvOutlayYear keeps @parAcvOutlayYear from being added a second time in the plan
                 ' branch below.
                 If strOulCode <> Nothing Then
-                    If intAcmYear > 0 Then
-                        .Add(New SqlParameter("@parAcvOutlayYear", intAcmYear))
-                        blnAcmYear = True
+                    If intAcvOutlayYear > 0 Then
+                        .Add(New SqlParameter("@parAcvOutlayYear", intAcvOutlayYear))
+                        blnAcvOutlayYear = True
                     End If
                     .Add(New SqlParameter("@parAcvOutlayCode", strOulCode & "%"))
                 End If
                 If strPlnCode <> Nothing Then
-                    If blnAcmYear = False AndAlso intAcmYear > 0 Then
-                        .Add(New SqlParameter("@parAcvOutlayYear", intAcmYear, 0))
+                    If blnAcvOutlayYear = False AndAlso intAcvOutlayYear > 0 Then
+                        .Add(New SqlParameter("@parAcvOutlayYear", intAcvOutlayYear, 0))
                     End If
                     .Add(New SqlParameter("@parAcvPlanCode", strPlnCode & "%"))
                 End If

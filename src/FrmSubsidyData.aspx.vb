@@ -230,10 +230,10 @@ Partial Public Class FrmSubsidyData
 
         Dim strAccPassDate As String = ""
         Dim strAccPassUser As String = ""
-        Dim strTmp1 As String = ObjCtrlTool.GetCtrlToolTip("CBAccPass")
-        If (strTmp1.IndexOf("│") >= 0) AndAlso (strTmp1.Replace("│", "") <> "") Then
-            strAccPassDate = strTmp1.Split("│")(0)
-            strAccPassUser = strTmp1.Split("│")(1)
+        Dim strPassToolTip As String = ObjCtrlTool.GetCtrlToolTip("CBAccPass")
+        If (strPassToolTip.IndexOf("│") >= 0) AndAlso (strPassToolTip.Replace("│", "") <> "") Then
+            strAccPassDate = strPassToolTip.Split("│")(0)
+            strAccPassUser = strPassToolTip.Split("│")(1)
         Else
             strAccPassDate = Format(Now, "yyyy/MM/dd")
             strAccPassUser = strDefLoginUserName
@@ -302,14 +302,13 @@ Partial Public Class FrmSubsidyData
 #End Region ''LoadRelSubsidyMemo
 
 
-#Region "RelEntrustMemoCollection"
-    Private Function RelEntrustMemoCollection() As DataTable
+#Region "RelSubsidyMemoCollection"
+    Private Function RelSubsidyMemoCollection() As DataTable
         Dim dt As DataTable = RelSubSidyMemoFinal.GetEmptyDT()
         Dim row As DataRow
 
         Dim strMemos As String = ObjCtrlTool.GetCtrlVal("TBMemoKeys")
         Dim strAry() As String = strMemos.Split(",")
-        Dim strTmpMemoKeys As String = ""
 
 
         For i As Integer = 0 To UBound(strAry)
@@ -326,12 +325,12 @@ Partial Public Class FrmSubsidyData
 
         Return dt
     End Function
-#End Region ''RelEntrustMemoCollection
+#End Region ''RelSubsidyMemoCollection
 
 
     Protected Sub BtnSave_Click(sender As Object, e As EventArgs) Handles BtnSave.Click
         Dim dt As DataTable = DataCollection()
-        Dim dtRelEntrustMemo As DataTable = RelEntrustMemoCollection()
+        Dim dtRelSubsidyMemo As DataTable = RelSubsidyMemoCollection()
         Dim strChkResult As String
 
         strChkResult = CheckInputData(dt)
@@ -372,10 +371,10 @@ Partial Public Class FrmSubsidyData
             UpdateData(dt, innerSqlCn, mySqlTrans)
 
             ''2.delete RelSubSidyMemoFinal
-            DeleteRelEntrustMemo(innerSqlCn, mySqlTrans)
+            DeleteRelSubsidyMemo(innerSqlCn, mySqlTrans)
 
             ''3.insert RelSubSidyMemoFinal
-            Call DB.DALRIVIKFun5.DAT.DAL.RelEntrustMemo.AutoUpdateDataToDBSrv(dtRelEntrustMemo, EnumClass.SqlDMLType.INSERT, mySqlCommand, innerSqlCn, mySqlTrans)
+            Call DB.DALRIVIKFun5.DAT.DAL.RelEntrustMemo.AutoUpdateDataToDBSrv(dtRelSubsidyMemo, EnumClass.SqlDMLType.INSERT, mySqlCommand, innerSqlCn, mySqlTrans)
 
             mySqlTrans.Commit()
             WebMsgBox.Show("存檔成功。")
@@ -485,8 +484,8 @@ Partial Public Class FrmSubsidyData
     End Sub
 #End Region ''UpdateData
 
-#Region "DeleteRelEntrustMemo"
-    Private Sub DeleteRelEntrustMemo(Optional ByVal parSqlCn As SqlClient.SqlConnection = Nothing, Optional ByVal parSqlTrans As SqlClient.SqlTransaction = Nothing)
+#Region "DeleteRelSubsidyMemo"
+    Private Sub DeleteRelSubsidyMemo(Optional ByVal parSqlCn As SqlClient.SqlConnection = Nothing, Optional ByVal parSqlTrans As SqlClient.SqlTransaction = Nothing)
         Dim strSql As String
         Dim sqlParams As DBBaseTool.ParameterCollection
 
@@ -499,5 +498,5 @@ Partial Public Class FrmSubsidyData
 
         GetDBExec(strSql, sqlParams, parSqlCn, parSqlTrans)
     End Sub
-#End Region ''DeleteRelEntrustMemo
+#End Region ''DeleteRelSubsidyMemo
 End Class
