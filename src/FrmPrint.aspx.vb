@@ -70,33 +70,33 @@ Partial Class FrmPrint
 
         Select Case strRptFlag
             Case "6"
-                strRptFile = ("Report06.xls")
+                strRptFile = "Report06.xls"
                 strShowFlag(0) = "display:none"
 
             Case "7"
-                strRptFile = ("Report07.xls")
+                strRptFile = "Report07.xls"
         End Select
 
         If Not IsPostBack Then
             DDLRptName.SelectedIndex = FindIdx(DDLRptName.Items, strRptFile, False)
 
             TBBDate.Visible = True
-            TBBDate.Text = CStr(intDefYear) & ("/01/01")
+            TBBDate.Text = CStr(intDefYear) & "/01/01"
 
-            If intDefYear < System.DateTime.Today.Year - 1911 Then
-                TBEDate.Text = CStr(intDefYear) & ("/12/31")
+            If intDefYear < Date.Today.Year - 1911 Then
+                TBEDate.Text = CStr(intDefYear) & "/12/31"
             Else
-                TBEDate.Text = BaseBiz.WDateToCDate(System.DateTime.Today.Year _
-                    & ("/") & System.DateTime.Today.Month _
-                    & ("/") & System.DateTime.DaysInMonth(System.DateTime.Today.Year, _
-                    System.DateTime.Today.Month))
+                TBEDate.Text = BaseBiz.WDateToCDate(Date.Today.Year _
+                    & "/" & Date.Today.Month _
+                    & "/" & Date.DaysInMonth(Date.Today.Year, _
+                    Date.Today.Month))
             End If
 
-            If strModFlag = ("2") Then 'delete,insert,view
+            If strModFlag = "2" Then 'delete,insert,view
                 SetItems(DDLBgtDepName, BasicDataDT.GetDepDT(Nothing, Nothing, Nothing, Nothing, 0, False, Nothing, Nothing), "......", Nothing, False, True)
                 SetItems(DDLWorkDepName, BasicDataDT.GetDepDT(Nothing, Nothing, Nothing, Nothing, 0, False, Nothing, Nothing), "......", Nothing, False, True)
             Else
-                If strModFlag <> ("5") Then 'for print , lick excel
+                If strModFlag <> "5" Then 'for print , lick excel
                     TBAcmWorkUserName.Text = strDefUserName
                 End If
                 SetItems(DDLBgtDepName, BasicDataDT.GetDepDT(Nothing, strDefWorkDepCode, Nothing, Nothing, 0, False, Nothing, Nothing), "......", Nothing, False, True)
@@ -115,7 +115,7 @@ Partial Class FrmPrint
 
         Dim strDateStr As String
 
-        strDateStr = ((intDefYear + 1911) & "/") & (System.DateTime.Today.Month & "/") & (System.DateTime.Today.Day)
+        strDateStr = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
 
         SetItems(DDLPlanName, BaseCodeDT.GetDepPlanDT(Nothing, intDefYear, Nothing, Nothing, _
              strDateStr, 1, ":", False, 2, Nothing, Nothing, False, False), "......", Nothing, False, True)
@@ -136,11 +136,11 @@ Partial Class FrmPrint
         Next
 
         needListItem = New ListItem
-        needListItem.Value = ("A")
+        needListItem.Value = "A"
         needListItem.Text = "全部(本年度)"
         DDLPlanName.Items.Insert(1, needListItem)
         needListItem = New ListItem
-        needListItem.Value = ("B")
+        needListItem.Value = "B"
         needListItem.Text = "全部(以前年度)"
         DDLPlanName.Items.Insert(2, needListItem)
 
@@ -158,9 +158,9 @@ Partial Class FrmPrint
 
         Select Case strRptFlag
             Case "6"
-                strFilter = (" And  A.oulOutlayCode Like '0251%' ")
+                strFilter = " And  A.oulOutlayCode Like '0251%' "
             Case "7"
-                strFilter = (" And  A.oulOutlayCode Like '04%'  ")
+                strFilter = " And  A.oulOutlayCode Like '04%'  "
         End Select
 
         If (DDLPlanName.SelectedValue <> "") Then
@@ -369,7 +369,6 @@ Partial Class FrmPrint
         Dim intCodeVer As Integer = 0
         Dim strPlanCode As String
         Dim objRpt7 As DB.SelteZa.DAT.Report7
-        Dim tmpEx As Exception
         Dim strRptFileName As String
 
         If DDLPlanName.SelectedValue <> "" Then
@@ -446,8 +445,8 @@ Partial Class FrmPrint
             strRptFileName = DDLRptName.SelectedValue
             Call ShowExcelObj.ShowExcel(dcTable, strRptFileName, _
                         Nothing, True, strMemoFieldName, True, Nothing, 1, 0, "1", Nothing, Nothing)
-        Catch tmpEx
-            Call WebMsgFun.Show(tmpEx.Message)
+        Catch ex As Exception
+            Call WebMsgFun.Show(ex.Message)
         End Try
 
     End Sub
