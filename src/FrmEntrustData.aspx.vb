@@ -79,8 +79,7 @@ Public Class FrmEntrustData
     '==============================================================================================
     '載入資料
     Private Function LoadData() As DataTable
-        Dim dt As DataTable = DB.CDCFun6.DAT.DAL.FicEntrustDataFinal.GetSelectDT(intDefPrjYear, intDefPrjCaseNo)
-        Return dt
+        Return DB.CDCFun6.DAT.DAL.FicEntrustDataFinal.GetSelectDT(intDefPrjYear, intDefPrjCaseNo)
     End Function
 
     Private Sub BindData()
@@ -342,7 +341,6 @@ Public Class FrmEntrustData
         Dim dr As DataRow
         Dim MemoKeys As String = GetCtrlVal("TBMemoKeys")
         Dim ary() As String = MemoKeys.Split(","c)
-        Dim s As String = ""
 
         For i As Integer = 0 To UBound(ary)
             If ary(i) <> "" Then
@@ -425,7 +423,6 @@ Public Class FrmEntrustData
         Dim s As String = ""
         Dim retS As String = ""
         Dim CNT As Integer = 0
-        Dim strMsg As String = ""
         Dim sep_t() As String 'separator
 
         If parDT.Rows.Count > 0 Then
@@ -562,12 +559,10 @@ Public Class FrmEntrustData
                 '是否派員就地抽查選「是」時，檢查是否有上傳檔案
                 Dim fum As Sys.FileUploadManager.ServerControl.FileUploadManagerX
                 Dim fileKey As String
-                Dim d As FileUploadManagerData
                 Dim t As DataTable
                 fum = CType(Me.FindControl("FileUploadManagerX1"), FileUploadManagerX)
                 If fum IsNot Nothing Then
                     fileKey = fum.Key
-                    d = New FileUploadManagerData
                     t = Sys.FileUploadManager.DataAccessLayer.TableModel.SysTable.fileDetailTemp.GetDataTable(fileKey)
                     If t.Rows.Count = 0 Then
                         t = Sys.FileUploadManager.DataAccessLayer.TableModel.SysTable.fileDetail.GetDataTable(fileKey)
@@ -582,8 +577,7 @@ Public Class FrmEntrustData
         End If
 
 
-        strMsg = retS
-        Return strMsg
+        Return retS
 
 
 

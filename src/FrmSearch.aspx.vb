@@ -213,7 +213,6 @@ Partial Public Class FrmSearch
         Dim strSql As New StringBuilder
         Dim cn As SqlConnection = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
         Dim cmd As SqlCommand
-        Dim dt As DataTable
 
         If DDLRptName.SelectedValue = "6" Then
             strSql.AppendLine(" Select * ")
@@ -473,9 +472,7 @@ Partial Public Class FrmSearch
                 End If
             End With
         End With
-        dt = ToolsFun.MsDbFun.GetDbTable(cmd, Nothing, Nothing, -1)
-
-        Return dt
+        Return ToolsFun.MsDbFun.GetDbTable(cmd, Nothing, Nothing, -1)
     End Function
 
     Public Function GetUrlTxt(ByVal parAcmWordNum As String, ByVal parAcmKidNum As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, Optional ByVal parAcmNo1 As Integer = 0, Optional ByVal parAcmNo2 As Integer = 0, Optional ByVal parAcpPayYear As Integer = 0, Optional ByVal parAcpPayNo As Integer = 0, Optional ByVal parAcpPayNo1 As Integer = 0) As String
@@ -556,7 +553,6 @@ Partial Public Class FrmSearch
         Dim ts As SqlClient.SqlTransaction = Nothing
         Dim strActKeys As String = ""
         Dim strPrjKeys As String = ""
-        Dim strUpdId As String = ""
         Dim strUpdDate As String = ""
         Dim strNowDate As String = ""
         Dim strMsg As String
@@ -564,7 +560,6 @@ Partial Public Class FrmSearch
         If DataGrid1.Items.Count > 0 Then
             strPrjKeys = ""
             strActKeys = ""
-            strUpdId = ""
             ' Both timestamps are taken once, before the loop, so every row in one batch gets the
             ' same update time.
             strNowDate = Format(Now, "yyyy/MM/dd HH:mm:ss")

@@ -73,10 +73,7 @@ Partial Public Class FrmSubsidyData
     End Sub
 
     Private Function LoadData() As DataTable
-        Dim dt As DataTable
-        dt = FicSubsidyDataFinal.GetSelectDT(intDefPrjYear, intDefPrjCaseNo)
-
-        Return dt
+        Return FicSubsidyDataFinal.GetSelectDT(intDefPrjYear, intDefPrjCaseNo)
     End Function
 
 #Region "BindData"
@@ -396,7 +393,6 @@ Partial Public Class FrmSubsidyData
 
     ''CheckInputData
     Private Function CheckInputData(ByRef parDT As DataTable)
-        Dim strRet As String = ""
         Dim intErrorCnt As Integer = 0
         Dim strErrorMsg As String = ""
 
@@ -439,8 +435,7 @@ Partial Public Class FrmSubsidyData
             Next
         End If
 
-        strRet = strErrorMsg
-        Return strRet
+        Return strErrorMsg
     End Function
 
 #Region "UpdateData"
